@@ -1,0 +1,18 @@
+using Microsoft.VisualBasic.Devices;
+using System.CodeDom.Compiler;
+using System.ComponentModel;
+using System.Diagnostics;
+
+namespace ObvoTra.My
+{
+	[GeneratedCode("MyTemplate", "8.0.0.0")]
+	[EditorBrowsable(EditorBrowsableState.Never)]
+	internal class MyComputer : Computer
+	{
+		[EditorBrowsable(EditorBrowsableState.Never)]
+		[DebuggerHidden]
+		public MyComputer()
+		{
+		}
+	}
+}
