@@ -125,7 +125,7 @@ namespace ALBEVO.HardwareDevices
             byte baseStatus = reply[4];
             if (baseStatus != 0x00)
             {
-                string message = StatusCodesTable.GetStatusMessage(baseStatus);
+                string message = ErrorCodesTable.GetErrorMessage(baseStatus);
                 throw new MorphoAccessException(String.Format("Unexpected base status: 0x{0:X2} - {1}", baseStatus, message));
             }
 

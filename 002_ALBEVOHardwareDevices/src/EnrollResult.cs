@@ -35,7 +35,7 @@ namespace ALBEVO.HardwareDevices
         /// <param name="deviceAddress">The address of the device that generated this result</param>
         /// <param name="ex">The error that caused the command to fail</param>
         public EnrollResult(DeviceAddress deviceAddress, Exception ex)
-            : base(deviceAddress)
+            : base(deviceAddress, ex)
         {
         }
 

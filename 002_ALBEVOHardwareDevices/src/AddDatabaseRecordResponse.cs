@@ -1,0 +1,7 @@
+namespace ALBEVO.HardwareDevices
+{
+    internal class AddDatabaseRecordResponse : IlvCommandResponse
+    {
+        public int UserDatabaseIndex { get; set; }
+    }
+}

@@ -1,0 +1,37 @@
+using System;
+using System.Collections.Generic;
+
+namespace ALBEVO.HardwareDevices
+{
+    /// <summary>
+    /// Removes every record of one database, whose ID is the value field. The reply is the status
+    /// alone.
+    /// </summary>
+    internal class EraseAllRecordsRequest : IlvCommandRequest
+    {
+        private int m_databaseID;
+
+        public int DatabaseID
+        {
+            get { return m_databaseID; }
+            set
+            {
+                if (value < 0 || value > 255)
+                    throw new ArgumentException("The database id must be a number between 0 and 255");
+                m_databaseID = value;
+            }
+        }
+
+        protected override void GetValueField(List<byte> valueField, out byte commandID)
+        {
+            commandID = (byte)IlvCommandSet.EraseAllRecords;
+            valueField.Add((byte)m_databaseID);
+        }
+
+        public override IlvCommandResponse BuildResponse(byte[] reply)
+        {
+            CheckReply(reply, IlvCommandSet.EraseAllRecords);
+            return IlvCommandResponse.Empty;
+        }
+    }
+}

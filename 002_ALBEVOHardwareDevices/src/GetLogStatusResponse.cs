@@ -1,0 +1,7 @@
+namespace ALBEVO.HardwareDevices
+{
+    internal class GetLogStatusResponse : IlvCommandResponse
+    {
+        public LogStatus LogStatus { get; set; }
+    }
+}
