@@ -326,3 +326,19 @@ Public Class CheckValidLicenseCompletedEventArgs
         End Get
     End Property
 End Class
+
+'''<remarks/>
+<System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9037.0")>  _
+Public Delegate Sub GenerateTRXCompletedEventHandler(ByVal sender As Object, ByVal e As GenerateTRXCompletedEventArgs)
+
+'''<remarks/>
+<System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9037.0")>  _
+Public Delegate Sub CheckTerminalGUIDCompletedEventHandler(ByVal sender As Object, ByVal e As CheckTerminalGUIDCompletedEventArgs)
+
+'''<remarks/>
+<System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9037.0")>  _
+Public Delegate Sub ImAliveCompletedEventHandler(ByVal sender As Object, ByVal e As ImAliveCompletedEventArgs)
+
+'''<remarks/>
+<System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.9037.0")>  _
+Public Delegate Sub CheckValidLicenseCompletedEventHandler(ByVal sender As Object, ByVal e As CheckValidLicenseCompletedEventArgs)
