@@ -1,4 +1,3 @@
-using System;
 using System.Collections.Generic;
 
 namespace ALBEVO.HardwareDevices
@@ -15,12 +14,7 @@ namespace ALBEVO.HardwareDevices
         public int DatabaseID
         {
             get { return m_databaseID; }
-            set
-            {
-                if (value < 0 || value > 255)
-                    throw new ArgumentException("The database id must be a number between 0 and 255");
-                m_databaseID = value;
-            }
+            set { m_databaseID = CheckDatabaseID(value); }
         }
 
         public int Timeout { get; set; }

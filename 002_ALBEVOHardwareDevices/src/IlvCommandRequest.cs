@@ -26,6 +26,16 @@ namespace ALBEVO.HardwareDevices
         public abstract IlvCommandResponse BuildResponse(byte[] reply);
 
         /// <summary>
+        /// A database ID is written as a single byte, so it must be 0..255.
+        /// </summary>
+        protected static int CheckDatabaseID(int value)
+        {
+            if (value < 0 || value > 255)
+                throw new ArgumentException("The database id must be a number between 0 and 255");
+            return value;
+        }
+
+        /// <summary>
         /// Checks the reply's command ID and the request status at reply[3], as most replies
         /// carry it.
         /// </summary>
