@@ -9,6 +9,10 @@ Public Class BriveRiaConnectService
 
     Dim connector As New LanteTra.LanteTra
 
+    ' Held by each timer run and by OnStop, so a stop waits for a running sync and no run follows it.
+    Private ReadOnly syncGate As New Object
+    Private stopping As Boolean
+
     ''' <summary>
     ''' Built once, when the service object is created, so a service left running keeps writing to
     ''' the file of its start month.
@@ -36,81 +40,93 @@ Public Class BriveRiaConnectService
     ''' </summary>
     Protected Overrides Sub OnStart(ByVal args() As String)
         ' Add code here to start your service. When your service is started, Windows calls OnStart.
+        stopping = False
         StartTimer.Start()
 
         My.Computer.FileSystem.WriteAllText(GetPhysicalPath() & Logs, Now.ToString("yyyy-MM-dd HH:mm:ss - ") & "Service Start" & vbCrLf, True)
     End Sub
 
     Protected Overrides Sub OnStop()
-        'fazer disconnect das sessões
-        connector.DisconnectAll()
+        SyncLock syncGate
+            stopping = True
+            StartTimer.Stop()
+            SyncTimer.Stop()
+            'fazer disconnect das sessões
+            connector.DisconnectAll()
+        End SyncLock
 
         My.Computer.FileSystem.WriteAllText(GetPhysicalPath() & Logs, Now.ToString("yyyy-MM-dd HH:mm:ss - ") & "Service Stop" & vbCrLf, True)
 
     End Sub
 
     Private Sub StartTimer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles StartTimer.Elapsed
-        Try
-            ' Stopped first and never restarted, so this handler runs only once.
-            StartTimer.Stop()
-            checkLogFile()
+        SyncLock syncGate
+            If stopping Then Return
+            Try
+                ' Stopped first and never restarted, so this handler runs only once.
+                StartTimer.Stop()
+                checkLogFile()
 
-            connector.LoadXML()
+                connector.LoadXML()
 
-            If connector.LoadLicenses Then
-                connector.syncAll("")
+                If connector.LoadLicenses Then
+                    connector.syncAll("")
 
-                Dim timer As Integer = connector.GetTimmerConfig()
+                    Dim timer As Integer = connector.GetTimmerConfig()
 
-                ' A value of 0 keeps the current interval, 60000 ms unless set earlier.
-                If timer <> 0 Then
-                    SyncTimer.Interval = timer
+                    ' A value of 0 keeps the current interval, 60000 ms unless set earlier.
+                    If timer <> 0 Then
+                        SyncTimer.Interval = timer
+                    End If
+
+                    SyncTimer.Start()
+
+                Else
+                    ' Without licences the service stops itself and the sync timer is never started.
+                    Me.Stop()
                 End If
 
+            Catch ex As Exception
+                ' After a failed first attempt, the sync loop still starts and retries it.
                 SyncTimer.Start()
-
-            Else
-                ' Without licences the service stops itself and the sync timer is never started.
-                Me.Stop()
-            End If
-
-        Catch ex As Exception
-            ' After a failed first attempt, the sync loop still starts and retries it.
-            SyncTimer.Start()
-            My.Computer.FileSystem.WriteAllText(GetPhysicalPath() & Logs, Now.ToString("yyyy-MM-dd HH:mm:ss - ") & "ERRO: StartTimer_Elapsed - " & ex.Message & vbCrLf, True)
-        End Try
+                My.Computer.FileSystem.WriteAllText(GetPhysicalPath() & Logs, Now.ToString("yyyy-MM-dd HH:mm:ss - ") & "ERRO: StartTimer_Elapsed - " & ex.Message & vbCrLf, True)
+            End Try
+        End SyncLock
 
     End Sub
 
     Private Sub SyncTimer_Elapsed(sender As Object, e As ElapsedEventArgs) Handles SyncTimer.Elapsed
-        Try
-            ' Stopped for the whole run so runs never overlap. The next run starts one interval
-            ' after this one ends.
-            SyncTimer.Stop()
-            checkLogFile()
+        SyncLock syncGate
+            If stopping Then Return
+            Try
+                ' Stopped for the whole run so runs never overlap. The next run starts one interval
+                ' after this one ends.
+                SyncTimer.Stop()
+                checkLogFile()
 
-            connector.LoadXML()
+                connector.LoadXML()
 
-            If connector.LoadLicenses Then
+                If connector.LoadLicenses Then
 
-                'corre todos os comando em loop
-                connector.syncAll("")
+                    'corre todos os comando em loop
+                    connector.syncAll("")
 
-                Dim timer As Integer = connector.GetTimmerConfig()
+                    Dim timer As Integer = connector.GetTimmerConfig()
 
-                If timer <> 0 Then
-                    SyncTimer.Interval = timer
+                    If timer <> 0 Then
+                        SyncTimer.Interval = timer
+                    End If
+
                 End If
 
-            End If
+                ' Restarted even when licences fail, unlike at startup.
+                SyncTimer.Start()
 
-            ' Restarted even when licences fail, unlike at startup.
-            SyncTimer.Start()
-
-        Catch ex As Exception
-            My.Computer.FileSystem.WriteAllText(GetPhysicalPath() & Logs, Now.ToString("yyyy-MM-dd HH:mm:ss -") & " Erro - SyncTimer_Elapsed - " & ex.Message & vbCrLf, True)
-            SyncTimer.Start()
-        End Try
+            Catch ex As Exception
+                My.Computer.FileSystem.WriteAllText(GetPhysicalPath() & Logs, Now.ToString("yyyy-MM-dd HH:mm:ss -") & " Erro - SyncTimer_Elapsed - " & ex.Message & vbCrLf, True)
+                SyncTimer.Start()
+            End Try
+        End SyncLock
     End Sub
 
     Private Sub checkLogFile()
