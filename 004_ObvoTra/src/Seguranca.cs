@@ -1,7 +1,4 @@
 using System;
-using System.Resources;
-using System.Runtime.CompilerServices;
-using System.Runtime.InteropServices.ComTypes;
 using System.Security.Cryptography;
 using System.Text;
 using Microsoft.VisualBasic;
@@ -15,8 +12,7 @@ namespace ObvoTra
 		{
 			Seguranca.LogedIn = true;
 			Pass = Seguranca.SimpleCrypt(Pass);
-			bool flag = Operators.CompareString(Pass, "LOGIN_SECRET_PLACEHOLDER", false) != 0;
-			if (flag)
+			if (Operators.CompareString(Pass, "LOGIN_SECRET_PLACEHOLDER", false) != 0)
 			{
 				Seguranca.LogedIn = false;
 			}
@@ -24,9 +20,8 @@ namespace ObvoTra
 
 		public static string ENCRYPT(string sInputVal)
 		{
-			bool flag = !Seguranca.LogedIn;
 			string result;
-			if (flag)
+			if (!Seguranca.LogedIn)
 			{
 				result = "";
 			}
@@ -40,22 +35,16 @@ namespace ObvoTra
 					byte[] bytes = Encoding.UTF8.GetBytes(sInputVal);
 					tripleDESCryptoServiceProvider.Key = md5CryptoServiceProvider.ComputeHash(Encoding.UTF8.GetBytes(simpleCrypt));
 					tripleDESCryptoServiceProvider.IV = Seguranca.lbtVector;
-					sInputVal = Convert.ToBase64String(tripleDESCryptoServiceProvider.CreateEncryptor().TransformFinalBlock(bytes, 0, bytes.Length));
-					result = sInputVal;
+					result = Convert.ToBase64String(tripleDESCryptoServiceProvider.CreateEncryptor().TransformFinalBlock(bytes, 0, bytes.Length));
 				}
-				catch (Exception ex)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
 					result = string.Empty;
-					ProjectData.ClearProjectError();
 				}
 				finally
 				{
 					tripleDESCryptoServiceProvider.Clear();
 					md5CryptoServiceProvider.Clear();
-					tripleDESCryptoServiceProvider = null;
-					md5CryptoServiceProvider = null;
 				}
 			}
 			return result;
@@ -63,9 +52,8 @@ namespace ObvoTra
 
 		public static string DECRYPT(string sQueryString)
 		{
-			bool flag = !Seguranca.LogedIn;
 			string result;
-			if (flag)
+			if (!Seguranca.LogedIn)
 			{
 				result = "";
 			}
@@ -76,25 +64,19 @@ namespace ObvoTra
 				MD5CryptoServiceProvider md5CryptoServiceProvider = new MD5CryptoServiceProvider();
 				try
 				{
-					byte[] array = Convert.FromBase64String(sQueryString);
+					byte[] bytes = Convert.FromBase64String(sQueryString);
 					tripleDESCryptoServiceProvider.Key = md5CryptoServiceProvider.ComputeHash(Encoding.UTF8.GetBytes(simpleCrypt));
 					tripleDESCryptoServiceProvider.IV = Seguranca.lbtVector;
-					string @string = Encoding.UTF8.GetString(tripleDESCryptoServiceProvider.CreateDecryptor().TransformFinalBlock(array, 0, array.Length));
-					result = @string;
+					result = Encoding.UTF8.GetString(tripleDESCryptoServiceProvider.CreateDecryptor().TransformFinalBlock(bytes, 0, bytes.Length));
 				}
-				catch (Exception ex)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
 					result = string.Empty;
-					ProjectData.ClearProjectError();
 				}
 				finally
 				{
 					tripleDESCryptoServiceProvider.Clear();
 					md5CryptoServiceProvider.Clear();
-					tripleDESCryptoServiceProvider = null;
-					md5CryptoServiceProvider = null;
 				}
 			}
 			return result;
@@ -102,33 +84,25 @@ namespace ObvoTra
 
 		public static string SimpleCrypt(string Text)
 		{
-			bool flag = !Seguranca.LogedIn;
 			string result;
-			if (flag)
+			if (!Seguranca.LogedIn)
 			{
 				result = "";
 			}
 			else
 			{
-				int num = 1;
-				int num2 = Strings.Len(Text);
-				string right = null;
-				for (int i = num; i <= num2; i++)
+				string code = null;
+				for (int i = 1; i <= Strings.Len(Text); i++)
 				{
-					bool flag2 = Strings.Asc(Strings.Mid(Text, i, 1)) < 128;
-					if (flag2)
+					if (Strings.Asc(Strings.Mid(Text, i, 1)) < 128)
 					{
-						right = Conversions.ToString(Strings.Asc(Strings.Mid(Text, i, 1)) + 128);
+						code = Conversions.ToString(Strings.Asc(Strings.Mid(Text, i, 1)) + 128);
 					}
-					else
+					else if (Strings.Asc(Strings.Mid(Text, i, 1)) > 128)
 					{
-						bool flag3 = Strings.Asc(Strings.Mid(Text, i, 1)) > 128;
-						if (flag3)
-						{
-							right = Conversions.ToString(Strings.Asc(Strings.Mid(Text, i, 1)) - 128);
-						}
+						code = Conversions.ToString(Strings.Asc(Strings.Mid(Text, i, 1)) - 128);
 					}
-					StringType.MidStmtStr(ref Text, i, 1, Conversions.ToString(Strings.Chr(Conversions.ToInteger(right))));
+					StringType.MidStmtStr(ref Text, i, 1, Conversions.ToString(Strings.Chr(Conversions.ToInteger(code))));
 				}
 				result = Text;
 			}
@@ -137,113 +111,92 @@ namespace ObvoTra
 
 		public static string TR2KEncrypt(string Plain, string sEncKey)
 		{
-			bool flag = !Seguranca.LogedIn;
 			string result;
-			if (flag)
+			if (!Seguranca.LogedIn)
 			{
 				result = "";
 			}
 			else
 			{
-				string text = "";
+				string codes = "";
 				try
 				{
-					bool flag2 = Operators.CompareString(sEncKey, "", false) == 0;
-					if (flag2)
+					if (Operators.CompareString(sEncKey, "", false) == 0)
 					{
 						sEncKey = "TR2000";
 					}
-					object[] array = new object[checked(sEncKey.Length + 1)];
-					long num = 0L;
-					int num2 = 1;
+					object[] keyCodes = new object[checked(sEncKey.Length + 1)];
+					long shift = 0L;
 					checked
 					{
-						int num3 = sEncKey.Length;
-						for (int i = num2; i <= num3; i++)
+						for (int i = 1; i <= sEncKey.Length; i++)
 						{
-							string text2 = Strings.Mid(sEncKey, i, 1);
-							array[i] = Strings.Asc(text2);
-							bool flag3 = i == 1;
-							if (flag3)
+							string character = Strings.Mid(sEncKey, i, 1);
+							keyCodes[i] = Strings.Asc(character);
+							if (i == 1)
 							{
-								num = Conversions.ToLong(array[i]);
+								shift = Conversions.ToLong(keyCodes[i]);
 							}
 							else
 							{
-								bool flag4 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(num, array[i]), 0, false)), Operators.CompareObjectLessEqual(array[i], array[i - 1], false)));
-								if (flag4)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(shift, keyCodes[i]), 0, false)), Operators.CompareObjectLessEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.SubtractObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.SubtractObject(shift, keyCodes[i]));
 								}
-								bool flag5 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(num, array[i]), 0, false)), Operators.CompareObjectLessEqual(array[i], array[i - 1], false)));
-								if (flag5)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(shift, keyCodes[i]), 0, false)), Operators.CompareObjectLessEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.SubtractObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.SubtractObject(shift, keyCodes[i]));
 								}
-								bool flag6 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(array[i], num, false)), Operators.CompareObjectGreaterEqual(array[i], array[i - 1], false)));
-								if (flag6)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(keyCodes[i], shift, false)), Operators.CompareObjectGreaterEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.AddObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.AddObject(shift, keyCodes[i]));
 								}
-								bool flag7 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectLess(array[i], num, false)), Operators.CompareObjectGreaterEqual(array[i], array[i - 1], false)));
-								if (flag7)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectLess(keyCodes[i], shift, false)), Operators.CompareObjectGreaterEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.AddObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.AddObject(shift, keyCodes[i]));
 								}
 							}
 						}
-						int num4 = 1;
-						int num5 = Plain.Length;
-						for (int i = num4; i <= num5; i++)
+						for (int i = 1; i <= Plain.Length; i++)
 						{
-							string text2 = Strings.Mid(Plain, i, 1);
-							int num6 = (int)(Strings.Asc(text2) + num);
-							bool flag8 = num6 >= 100;
-							if (flag8)
+							string character = Strings.Mid(Plain, i, 1);
+							int code = (int)(Strings.Asc(character) + shift);
+							if (code >= 100)
 							{
-								text = text + Conversions.ToString(Strings.Asc(text2) + num) + " ";
+								codes = codes + Conversions.ToString(Strings.Asc(character) + shift) + " ";
 							}
-							bool flag9 = num6 <= 99;
-							if (flag9)
+							if (code <= 99)
 							{
-								text = text + "0" + Conversions.ToString(Strings.Asc(text2) + num) + " ";
+								codes = codes + "0" + Conversions.ToString(Strings.Asc(character) + shift) + " ";
 							}
 						}
-						string text3 = text.Replace(" ", "");
-						int num7 = Conversions.ToInteger(Strings.Mid(text3, 1, 2));
-						string text4 = Conversions.ToString(Strings.Chr(num7 + 100));
-						string text5 = text4;
-						int num8 = 3;
-						int num9 = Strings.Len(text3);
-						for (int i = num8; i <= num9; i += 2)
+						string digits = codes.Replace(" ", "");
+						int pair = Conversions.ToInteger(Strings.Mid(digits, 1, 2));
+						string encryptedCharacter = Conversions.ToString(Strings.Chr(pair + 100));
+						string encrypted = encryptedCharacter;
+						for (int i = 3; i <= Strings.Len(digits); i += 2)
 						{
-							num7 = Conversions.ToInteger(Strings.Mid(text3, i, 2));
-							text4 = Conversions.ToString(Strings.Chr(num7 + 100));
-							bool flag12 = i == Strings.Len(text3);
-							if (flag12)
+							pair = Conversions.ToInteger(Strings.Mid(digits, i, 2));
+							encryptedCharacter = Conversions.ToString(Strings.Chr(pair + 100));
+							if (i == Strings.Len(digits))
 							{
-								text5 += text4;
+								encrypted += encryptedCharacter;
 							}
 							else
 							{
-								bool flag15 = Operators.CompareString(Strings.Left(Conversion.Str(num7).Replace(" ", ""), 1), "-", false) == 0;
-								if (flag15)
+								if (Operators.CompareString(Strings.Left(Conversion.Str(pair).Replace(" ", ""), 1), "-", false) == 0)
 								{
-									result = string.Empty;
-									return result;
+									return string.Empty;
 								}
-								text5 += text4;
+								encrypted += encryptedCharacter;
 							}
 						}
-						result = Strings.Replace(Strings.Trim(text5), "'", "£§£", 1, -1, CompareMethod.Binary);
+						result = Strings.Replace(Strings.Trim(encrypted), "'", "£§£", 1, -1, CompareMethod.Binary);
 					}
 				}
-				catch (Exception ex)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
 					result = string.Empty;
-					ProjectData.ClearProjectError();
 				}
 			}
 			return result;
@@ -251,137 +204,112 @@ namespace ObvoTra
 
 		public static string TR2KDecrypt(string Encrypted, string sEncKey)
 		{
-			bool flag = !Seguranca.LogedIn;
 			string result;
-			if (flag)
+			if (!Seguranca.LogedIn)
 			{
 				result = "";
 			}
 			else
 			{
-				long num = 0L;
+				long shift = 0L;
 				try
 				{
-					bool flag2 = Operators.CompareString(sEncKey, "", false) == 0;
-					if (flag2)
+					if (Operators.CompareString(sEncKey, "", false) == 0)
 					{
 						sEncKey = "TR2000";
 					}
-					object[] array = new object[checked(Strings.Len(sEncKey) + 1)];
-					string text2 = "";
-					long num2 = 0L;
-					long num3 = 0L;
-					string text3 = "";
-					string text4 = "";
-					string text5 = "";
-					int num5 = 1;
+					object[] keyCodes = new object[checked(Strings.Len(sEncKey) + 1)];
+					string number = "";
+					long value = 0L;
+					long code = 0L;
+					string plain = "";
+					string groups = "";
+					string digits = "";
 					checked
 					{
-						int num6 = Strings.Len(sEncKey);
-						for (int i = num5; i <= num6; i++)
+						for (int i = 1; i <= Strings.Len(sEncKey); i++)
 						{
-							string text6 = Strings.Mid(sEncKey, i, 1);
-							array[i] = Strings.Asc(text6);
-							bool flag3 = i == 1;
-							if (flag3)
+							string character = Strings.Mid(sEncKey, i, 1);
+							keyCodes[i] = Strings.Asc(character);
+							if (i == 1)
 							{
-								num = Conversions.ToLong(array[i]);
+								shift = Conversions.ToLong(keyCodes[i]);
 							}
 							else
 							{
-								bool flag4 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(num, array[i]), 0, false)), Operators.CompareObjectLessEqual(array[i], array[i - 1], false)));
-								if (flag4)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(shift, keyCodes[i]), 0, false)), Operators.CompareObjectLessEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.SubtractObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.SubtractObject(shift, keyCodes[i]));
 								}
-								bool flag5 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(num, array[i]), 0, false)), Operators.CompareObjectLessEqual(array[i], array[i - 1], false)));
-								if (flag5)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(Operators.SubtractObject(shift, keyCodes[i]), 0, false)), Operators.CompareObjectLessEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.SubtractObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.SubtractObject(shift, keyCodes[i]));
 								}
-								bool flag6 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(array[i], num, false)), Operators.CompareObjectGreaterEqual(array[i], array[i - 1], false)));
-								if (flag6)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectGreaterEqual(keyCodes[i], shift, false)), Operators.CompareObjectGreaterEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.AddObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.AddObject(shift, keyCodes[i]));
 								}
-								bool flag7 = Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectLess(array[i], num, false)), Operators.CompareObjectGreaterEqual(array[i], array[i - 1], false)));
-								if (flag7)
+								if (Conversions.ToBoolean(Operators.AndObject(Operators.AndObject(i >= 2, Operators.CompareObjectLess(keyCodes[i], shift, false)), Operators.CompareObjectGreaterEqual(keyCodes[i], keyCodes[i - 1], false))))
 								{
-									num = Conversions.ToLong(Operators.AddObject(num, array[i]));
+									shift = Conversions.ToLong(Operators.AddObject(shift, keyCodes[i]));
 								}
 							}
 						}
 						Encrypted = Strings.Replace(Encrypted, "£§£", "'", 1, -1, CompareMethod.Binary);
-						string text7 = Encrypted;
-						int num7 = 1;
-						int num8 = Strings.Len(text7);
-						for (int i = num7; i <= num8; i++)
+						for (int i = 1; i <= Strings.Len(Encrypted); i++)
 						{
-							string text6 = Conversion.Str(Strings.Asc(Strings.Mid(text7, i, 1)) - 100).Replace(" ", "");
-							bool flag9 = i == Strings.Len(text7);
-							if (flag9)
+							string pair = Conversion.Str(Strings.Asc(Strings.Mid(Encrypted, i, 1)) - 100).Replace(" ", "");
+							if (i == Strings.Len(Encrypted))
 							{
-								text6 = text6.Replace(" ", "");
-								text5 += text6;
+								pair = pair.Replace(" ", "");
+								digits += pair;
 							}
 							else
 							{
-								bool flag10 = Strings.Len(text6.Replace(" ", "")) == 1;
-								if (flag10)
+								if (Strings.Len(pair.Replace(" ", "")) == 1)
 								{
-									text6 = "0" + text6.Replace(" ", "");
+									pair = "0" + pair.Replace(" ", "");
 								}
-								bool flag11 = Operators.CompareString(Strings.Left(text6.Replace(" ", ""), 1), "-", false) == 0;
-								if (flag11)
+								if (Operators.CompareString(Strings.Left(pair.Replace(" ", ""), 1), "-", false) == 0)
 								{
-									result = string.Empty;
-									return result;
+									return string.Empty;
 								}
-								text5 += text6;
+								digits += pair;
 							}
 						}
-						Encrypted = text5.Replace(" ", "");
-						int num9 = 1;
-						int num10 = Strings.Len(Encrypted);
-						for (int i = num9; i <= num10; i += 3)
+						Encrypted = digits.Replace(" ", "");
+						for (int i = 1; i <= Strings.Len(Encrypted); i += 3)
 						{
-							text4 = text4 + Strings.Mid(Encrypted, i, 3) + " ";
+							groups = groups + Strings.Mid(Encrypted, i, 3) + " ";
 						}
-						string text8 = Strings.Mid(text4, Strings.Len(text4) - 3).Replace(" ", "");
-						bool flag12 = Strings.Len(text8) == 2;
-						if (flag12)
+						string lastGroup = Strings.Mid(groups, Strings.Len(groups) - 3).Replace(" ", "");
+						if (Strings.Len(lastGroup) == 2)
 						{
-							text8 = Strings.Mid(text4, Strings.Len(text4) - 1);
-							Encrypted = Strings.Mid(text4, 1, Strings.Len(text4) - 2) + "0" + text8;
+							lastGroup = Strings.Mid(groups, Strings.Len(groups) - 1);
+							Encrypted = Strings.Mid(groups, 1, Strings.Len(groups) - 2) + "0" + lastGroup;
 						}
 						else
 						{
-							Encrypted = text4;
+							Encrypted = groups;
 						}
-						int num11 = 1;
-						int num12 = Strings.Len(Encrypted);
-						for (int i = num11; i <= num12; i++)
+						for (int i = 1; i <= Strings.Len(Encrypted); i++)
 						{
-							string text9 = Strings.Mid(Encrypted, i, 1);
-							text2 += text9;
-							bool flag13 = Operators.CompareString(text9, " ", false) == 0;
-							if (flag13)
+							string character = Strings.Mid(Encrypted, i, 1);
+							number += character;
+							if (Operators.CompareString(character, " ", false) == 0)
 							{
-								num2 = Conversions.ToInteger(Strings.Mid(text2, 1, Strings.Len(text2) - 1));
-								num3 = num2 - num;
-								text3 += Conversions.ToString(Strings.Chr((int)num3));
-								text2 = "";
+								value = Conversions.ToInteger(Strings.Mid(number, 1, Strings.Len(number) - 1));
+								code = value - shift;
+								plain += Conversions.ToString(Strings.Chr((int)code));
+								number = "";
 							}
 						}
-						result = text3;
+						result = plain;
 					}
 				}
-				catch (Exception ex)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex);
-					Exception ex2 = ex;
 					result = string.Empty;
-					ProjectData.ClearProjectError();
 				}
 			}
 			return result;
