@@ -68,7 +68,7 @@ namespace ALBEVO.HardwareDevices
             // Validation runs before any byte is added, so an invalid setup throws with valueField
             // untouched.
             ValidateParameters();
-            commandID = (Byte)87;
+            commandID = (Byte)IlvCommandSet.ContactlessRead;
 
             // Each action sends its code and three bytes. Serial number reads send zeros there,
             // and the timeout variants append a two-byte timeout.
@@ -115,7 +115,7 @@ namespace ALBEVO.HardwareDevices
         public override IlvCommandResponse BuildResponse(Byte[] reply)
         {
             //A response should be returned
-			CommandUtils.CheckReplyCommandID(reply, (Byte)87);
+			CommandUtils.CheckReplyCommandID(reply, (Byte)IlvCommandSet.ContactlessRead);
 			//Check the Request status field
 			if (reply[4] != 0x00)
 				RaiseRequestStatusException(reply[4]);
@@ -137,7 +137,7 @@ namespace ALBEVO.HardwareDevices
             String message = null;
             if (requestStatus == 0x0B)
                 message = "No card present";
-            else if (requestStatus == 0xFE)
+            else if (requestStatus == (byte)StatusCodes.CommandParameter)
                 message = "Invalid Parameters";
             throw new MorphoAccessRequestStatusException(requestStatus, message);
         }

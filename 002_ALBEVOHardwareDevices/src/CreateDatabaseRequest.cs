@@ -58,7 +58,7 @@ namespace ALBEVO.HardwareDevices
 		/// </summary>
 		protected override void GetValueField(List<Byte> valueField, out Byte commandID)
 		{
-			commandID = (Byte)48;
+			commandID = (Byte)IlvCommandSet.CreateDatabase;
 			valueField.Add((Byte)m_databaseID);
 			valueField.Add(0x00);
 			valueField.AddRange(CommandUtils.IntToBytes(m_personNumber, 2));
@@ -86,7 +86,7 @@ namespace ALBEVO.HardwareDevices
 		public override IlvCommandResponse BuildResponse(byte[] reply)
 		{
 			//There should be a response
-			CommandUtils.CheckReplyCommandID(reply, (Byte)48);
+			CommandUtils.CheckReplyCommandID(reply, (Byte)IlvCommandSet.CreateDatabase);
 			//Check the Request status field
 			if (reply[3] != 0x00)
 				RaiseRequestStatusException(reply[3]);
@@ -96,9 +96,9 @@ namespace ALBEVO.HardwareDevices
 		private void RaiseRequestStatusException(byte requestStatus)
 		{
 			String message = null;
-			if (requestStatus == 0xFF)
+			if (requestStatus == (byte)StatusCodes.Error)
 				message = "Execution Failed";
-            else if (requestStatus == 0xFE)
+            else if (requestStatus == (byte)StatusCodes.CommandParameter)
                 message = "Invalid Parameters";
 			throw new MorphoAccessRequestStatusException(requestStatus, message);
 		}

@@ -55,12 +55,12 @@ namespace ALBEVO.HardwareDevices
 		/// </summary>
 		protected override void GetValueField(List<Byte> valueField, out Byte commandID)
 		{
-			commandID = (Byte)54;
+			commandID = (Byte)IlvCommandSet.RemoveDatabaseRecord;
 			// The cast cannot truncate because the DatabaseID setter accepts only 0 to 255.
 			valueField.Add((Byte)m_databaseID);
             if (m_useUserID)
             {
-                valueField.Add((Byte)4);
+                valueField.Add((Byte)IlvTemplateClass.IlvUserID);
                 Byte[] userIDBuffer = CommandUtils.StringToBytes(m_userID);
                 valueField.AddRange(CommandUtils.IntToBytes(userIDBuffer.Length, 2));
                 valueField.AddRange(userIDBuffer);
@@ -80,7 +80,7 @@ namespace ALBEVO.HardwareDevices
 		public override IlvCommandResponse BuildResponse(Byte[] reply)
 		{
 			//There should be a response
-			CommandUtils.CheckReplyCommandID(reply, (Byte)54);
+			CommandUtils.CheckReplyCommandID(reply, (Byte)IlvCommandSet.RemoveDatabaseRecord);
 			//Check the Request status field
 			if (reply[3] != 0x00)
 				RaiseRequestStatusException(reply[3]);
@@ -91,9 +91,9 @@ namespace ALBEVO.HardwareDevices
 		private void RaiseRequestStatusException(byte requestStatus)
 		{
 			String message = null;
-			if (requestStatus == 0xFF)
+			if (requestStatus == (byte)StatusCodes.Error)
 				message = "Execution Failed";
-			else if (requestStatus == 0xFE)
+			else if (requestStatus == (byte)StatusCodes.CommandParameter)
 				message = "Invalid Parameters";
 			throw new MorphoAccessRequestStatusException(requestStatus, message);
 		}

@@ -37,7 +37,7 @@ namespace ALBEVO.HardwareDevices
 		/// </summary>
 		protected override void GetValueField(List<Byte> valueField, out Byte commandID)
 		{
-            commandID = (Byte)88;
+            commandID = (Byte)IlvCommandSet.SetContactlessKeys;
             //Mode = Write input keys
             valueField.Add(0x00);
             valueField.AddRange(CommandUtils.IntToBytes(m_sectorNumber, 1));
@@ -51,7 +51,7 @@ namespace ALBEVO.HardwareDevices
 		public override IlvCommandResponse BuildResponse(Byte[] reply)
 		{
 			//A response should be returned
-			CommandUtils.CheckReplyCommandID(reply, (Byte)88);
+			CommandUtils.CheckReplyCommandID(reply, (Byte)IlvCommandSet.SetContactlessKeys);
 			//Check the Request status field
 			if (reply[3] != 0x00)
 				RaiseRequestStatusException(reply[3]);
@@ -61,9 +61,9 @@ namespace ALBEVO.HardwareDevices
 		private void RaiseRequestStatusException(byte requestStatus)
 		{
 			String message = null;
-			if (requestStatus == 0xFF)
+			if (requestStatus == (byte)StatusCodes.Error)
 				message = "Execution failed";
-			else if (requestStatus == 0xFE)
+			else if (requestStatus == (byte)StatusCodes.CommandParameter)
 				message = "Invalid Parameters";
 			else if (requestStatus == 0xFA)
 				message = "Timeout";
