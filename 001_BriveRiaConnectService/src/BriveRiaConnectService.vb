@@ -28,7 +28,7 @@ Public Class BriveRiaConnectService
     End Sub
 
     Function GetPhysicalPath() As String
-        Dim fullPath = System.Reflection.Assembly.GetExecutingAssembly.Location.ToString
+        Dim fullPath = System.Reflection.Assembly.GetExecutingAssembly.Location
         Dim index = fullPath.LastIndexOf("\")
         ' Keeps the trailing backslash, e.g. "C:\Svc\app.exe" gives "C:\Svc\".
         Return fullPath.Substring(0, index + 1)
